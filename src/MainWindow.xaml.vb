@@ -1,7 +1,6 @@
 Imports System.Globalization
 Imports System.IO
 Imports System.Text.RegularExpressions
-Imports System.Windows
 Imports System.Windows.Controls
 Imports Microsoft.Web.WebView2.Core
 Imports System.Windows.Documents

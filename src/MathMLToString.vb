@@ -455,11 +455,11 @@ Public Class MathMLToString
                                             Dim sPair$() = Split(sPrefix, "/")
                                             sPair(0) = RemoveExtraParentheses(sPair(0), False)
                                             sPair(1) = RemoveExtraParentheses(sPair(1), False)
-                                            ' For n over k this gives "<mi>((n!)/(k!*⸨n-k⸩!)</mi>"
+                                            ' For n over k this gives "<mi>((n!)/(k!*⸨n-k⸩!))</mi>"
                                             ' with the default keep characters. The kept pair
                                             ' around n-k survives parenthesis pruning. The
                                             ' flattened fraction is split at "/" into n and k.
-                                            sPrefix = "<mi>((" + sPair(0) + "!)/(" + sPair(1) + "!*" + Add_Fixed_LPRP(sPair(0) + "-" + sPair(1), False) + "!)</mi>"
+                                            sPrefix = "<mi>((" + sPair(0) + "!)/(" + sPair(1) + "!*" + Add_Fixed_LPRP(sPair(0) + "-" + sPair(1), False) + "!))</mi>"
                                         End If
 
                                     Case "mfenced"
