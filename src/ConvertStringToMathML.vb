@@ -134,9 +134,10 @@ Public Class ConvertStringToMathML
 
             Dim sm As String = _separadorMiles
             ' Character 160 is the no-break space; when it is the thousands sign, an ordinary
-            ' space is accepted too. Any other sign is backslash-escaped. An empty sign makes
-            ' Asc throw, and the Catch below skips the rest of this setup.
-            If Asc(sm) = 160 Then
+            ' space is accepted too. Any other sign is backslash-escaped. An empty sign leaves
+            ' digit groups without a separator.
+            If sm = "" Then
+            ElseIf Asc(sm) = 160 Then
                 sm = "( |" & sm & ")"
             Else
                 sm = "\" & sm
@@ -294,7 +295,7 @@ Public Class ConvertStringToMathML
                 s = s.Replace(mt.Value, mt.Groups(1).Value & "^-1")
             Next
             math =
-                "<math xmlns='https://www.w3.org/1998/Math/MathML' mode='display'>" & vbCrLf
+                "<math xmlns='http://www.w3.org/1998/Math/MathML' mode='display'>" & vbCrLf
 
             Dim mt1 As String = ""
             s = s.Replace("<math>", "").Replace("</math>", "")
@@ -354,7 +355,9 @@ Public Class ConvertStringToMathML
                     Else
                         ' Turning a pair back into ( ) keeps the length, so the remaining
                         ' match positions stay valid. Removing characters shifts positions,
-                        ' hence Exit For and a fresh scan.
+                        ' hence Exit For and a fresh scan. A turned pair also needs a fresh
+                        ' scan, as the pair around it may now be innermost.
+                        bChanged = True
                         sMod = sMod.Remove(ma.Index + ma.Length - 1, 1)
                         sMod = sMod.Insert(ma.Index + ma.Length - 1, ")")
                         sMod = sMod.Remove(ma.Index, 1)
@@ -375,15 +378,15 @@ Public Class ConvertStringToMathML
 
         Dim ind As Integer = s.LastIndexOf("""")
         ' This works from the last quote backwards. Each closing quote is paired with the
-        ' quote before it, the text between them is stored in lstText with spaces as &nbsp;,
-        ' and the quoted part becomes <mtext>index</mtext>. Example: x+"a b" gives
-        ' x+<mtext>0</mtext> and lstText(0) = a&nbsp;b. An unpaired quote ends in an
-        ' exception.
+        ' quote before it, the text between them is stored in lstText with &, < and >
+        ' escaped and spaces as &nbsp;, and the quoted part becomes <mtext>index</mtext>.
+        ' Example: x+"a b" gives x+<mtext>0</mtext> and lstText(0) = a&nbsp;b. An unpaired
+        ' quote ends in an exception.
         Do While ind > -1
-            Dim ind2 = s.Substring(0, ind - 1).LastIndexOf("""")
+            Dim ind2 = s.Substring(0, ind).LastIndexOf("""")
             s = s.Remove(ind, 1)
             Dim text As String = getTextName(lstText.Count)
-            lstText.Add(s.Substring(ind2 + 1, ind - ind2 - 1).Replace(" ", "&nbsp;"))
+            lstText.Add(s.Substring(ind2 + 1, ind - ind2 - 1).Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace(" ", "&nbsp;"))
             s = s.Remove(ind2, ind - ind2)
             s = s.Insert(ind2, "<mtext>" & text & "</mtext>")
             ind = s.LastIndexOf("""")
@@ -514,7 +517,7 @@ Public Class ConvertStringToMathML
                 Dim cs1 As New ParseStringToML()
                 m = ""
 
-                m = cs1.Evaluate(mc0, False)
+                m = cs1.Evaluate(mc0, bMissingOp)
 
                 Dim z = Regex.Matches(a2, "([\)\]⸩}\|])").Count
                 Dim x = Regex.Matches(a2, "([\(\[⸨{\|])").Count
@@ -534,9 +537,12 @@ Public Class ConvertStringToMathML
 
                 m = RemoveParentheses(m, lstInsideLPRP)
 
-                If bSupInFrac AndAlso Regex.IsMatch(m, "<mo>[^\^]") Then
-                    ' A power base containing an operator other than ^ is wrapped in ♦ ♣ in
-                    ' the stored group text; these are turned into ( and ) further down.
+                If bSupInFrac AndAlso a2.StartsWith("♂") AndAlso Not s.Substring(0, mc1.Index).EndsWith("_") AndAlso
+                    Regex.IsMatch(m, "<mo>[^\^]") Then
+                    ' A power base in parentheses, not a subscript, containing an operator
+                    ' other than ^ is wrapped in ♦ ♣ in the stored group text; these are turned
+                    ' into ⸨ and ⸩ further down, so they come out as <mo>( and <mo>). Other
+                    ' brackets and kept parentheses are still in m.
                     lstInsideLPRP(lstInsideLPRP.Count - 1) = "♦" &
                         m & "♣"
                 End If
@@ -574,8 +580,8 @@ Public Class ConvertStringToMathML
             ' ☼ and ► are unwrapped from <mo> so the replacements below can turn them into
             ' parentheses.
             s = Regex.Replace(s, "<mo>(☼|►)<\/mo>", "$1")
-            s = Regex.Replace(s, "♦", "(")
-            s = Regex.Replace(s, "♣", ")")
+            s = Regex.Replace(s, "♦", "⸨")
+            s = Regex.Replace(s, "♣", "⸩")
 
 
             '2023, 23 January. Problem: some functions applied, operator ApplyFunction misappears in conjunction with some versions of sqrt
@@ -846,7 +852,7 @@ Public Class ConvertStringToMathML
 
             Dim m6 As String = ""
             If mc.Index > 0 Then
-                m6 = m.Substring(0, mc.Index - 1)
+                m6 = m.Substring(0, mc.Index)
             End If
             Dim m1 As String = s.Substring(0, mc.Index)
             Dim m2 As String = s.Substring(mc.Index, mc.Length)
@@ -977,7 +983,7 @@ Public Class ConvertStringToMathML
 
                 ' A prime read as an operator is turned into a variable token. Implied * is
                 ' inserted only when InsMissingOperators is True; EvaluateFromInnerToOuter
-                ' passes False.
+                ' passes the caller's missing-operators option.
                 For i As Integer = 0 To mc.Length - 1
 
                     If Regex.IsMatch(mc(i).Groups("op").Value, "['″‴]") Then
@@ -1202,7 +1208,7 @@ Public Class ConvertStringToMathML
                             ' fraction belong to an outer group, so </mrow></mfrac> goes in
                             ' before them.
                             Dim iLP = Regex.Matches(sOperand.Substring(i_0), "[\[{\(⸨]").Count
-                            Dim iRP = Regex.Matches(sOperand.Substring(i_0), "[[\]}\)⸩]").Count
+                            Dim iRP = Regex.Matches(sOperand.Substring(i_0), "[\]}\)⸩]").Count
                             i = sOperand.Length
                             Do While iLP < iRP AndAlso "]})⸩)".IndexOf(sOperand(i - 1)) > -1
                                 iRP = iRP - 1
@@ -1451,8 +1457,8 @@ Public Class ConvertStringToMathML
                             Dim c_2 As Integer = -1
                             ' c_2 is the next token read as hex after dropping &, #, x and ;,
                             ' or else the code of its first character. It stays -1 at the last
-                            ' token.
-                            If iC < mc.Length - 1 AndAlso
+                            ' token and before a number, whose digits are no character code.
+                            If iC < mc.Length - 1 AndAlso Not mc(iC + 1).Groups("num").Success AndAlso
                             Not Integer.TryParse(Regex.Replace(mc(iC + 1).Value, "[&#x;]", ""), Globalization.NumberStyles.HexNumber, New Globalization.CultureInfo("en-US"), c_2) Then
                                 c_2 = AscW(mc(iC + 1).Value)
                             End If

@@ -14,6 +14,10 @@ Partial Public Class MainWindow
     Dim last_ex As Integer = -1
     Dim tmrCount As Integer
     Dim IsMathML As Boolean
+    ''' <summary>The zoom factor that WebView_ZoomFactorChanged set last.</summary>
+    Dim zoomSet As Double
+    ''' <summary>Set by Escape, so a tick that awaits a LaTeX result does not restart tmrF12.</summary>
+    Dim bF12Stopped As Boolean
     Dim vExamples() As String = Array.Empty(Of String)
     ''' <summary>
     ''' Each pair is a font file name and a family name; only the family name (index 1) is used.
@@ -101,8 +105,8 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
                         vbCrLf
                 Else
                     s += "<script>"
-                    s += "Window.UpdateMath = Function(TeX) {"
-                    s += "  Return MathJax.tex2mml(TeX, {display:  true});"
+                    s += "window.UpdateMath = function(TeX) {"
+                    s += "  return MathJax.tex2mml(TeX, {display:  true});"
                     s += "};"
                     s += "</script>"
                     s += "<script Async src ='https://cdn.jsdelivr.net/npm/mathjax@3/es5/tex-mml-chtml.js'></script>"
@@ -118,6 +122,10 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
                 WebView.NavigateToString(s)
             ElseIf Regex.IsMatch(sc, "\s*\\") Then
                 IsMathML = False
+                ' Conversion to string is deferred here, also when script.txt can't be read.
+                ' tmr_Tick calls Convert_ToString_Click again once the MathML has come back and
+                ' is in rtbML.
+                bOk = False
                 Dim ssScript As String = ""
                 ' The page loaded from script.txt must provide an element with id MathInput, an
                 ' element with id output and a simulateClick() function.
@@ -132,16 +140,21 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
                 tmrCount = 0
                 t = sc
                 t = System.Web.HttpUtility.JavaScriptStringEncode(t)
-                ' Conversion to string is deferred here. tmr_Tick calls Convert_ToString_Click
-                ' again once the MathML has come back and is in rtbML.
-                bOk = False
             Else
                 sc = "<h3>Code Not valid: MathML must start with &lt;math&gt; tag.</h3><br />"
+                ' Not the LaTeX page: webView_NavigationCompleted leaves it alone.
+                IsMathML = True
                 WebView.NavigateToString(sc)
                 bOk = False
                 enableControls()
             End If
         Catch ex As Exception
+            ' The LaTeX page could not be loaded: its error is shown instead of a conversion.
+            If Not bOk AndAlso Not IsMathML Then
+                IsMathML = True
+                WebView.NavigateToString(ex.ToString)
+                enableControls()
+            End If
         End Try
 
         Try
@@ -175,6 +188,7 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
             Dim s = ConvertStringToMathML.ConvertToMathML(rtbText(rtbString), tbSignoDecimal.Text, tbSeparadorMiles.Text, chkMissingOp.IsChecked, rbtAll.IsChecked, tbLeftParenthesis.Text, tbRightParenthesis.Text, chkStretchy.IsChecked)
             rtbSetText(rtbML, s)
         Catch ex As Exception
+            IsMathML = True
             WebView.NavigateToString(ex.ToString)
         Finally
             enableControls()
@@ -342,14 +356,15 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
             Next
             Dim caretPos As TextPointer = rtbML.Document.ContentStart
             rtbML.CaretPosition = caretPos
-            Dim b As TextPointer = rtbML.Document.ContentStart.GetPositionAtOffset(ib + c1)
+            ' The paragraph and run starts count as two symbols before the text.
+            Dim b As TextPointer = rtbML.Document.ContentStart.GetPositionAtOffset(ib + c1 + 2)
             ' This continues from the i left by the loop above, so ib keeps adding lines up to
             ' line r2.
             For i = i To r2 - 2
                 ib += slines(i).Length + 2
             Next
             rtbML.Focus()
-            Dim e As TextPointer = rtbML.Document.ContentStart.GetPositionAtOffset(ib + c2)
+            Dim e As TextPointer = rtbML.Document.ContentStart.GetPositionAtOffset(ib + c2 + 2)
 
             Dim sel As New TextRange(b, e)
                 sel.ApplyPropertyValue(TextElement.BackgroundProperty, Brushes.DarkBlue)
@@ -421,6 +436,9 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
     Private Sub WebView_ZoomFactorChanged(sender As Object, e As EventArgs) Handles WebView.ZoomFactorChanged
         Try
             Dim i As Double = WebView.ZoomFactor
+            ' The two settings below raise this event again; those echoes are left alone.
+            If Math.Abs(i - zoomSet) < 0.002 Then Exit Try
+            zoomSet = i
             WebView.ZoomFactor = i + 0.001
             WebView.ZoomFactor = i
         Catch ex As Exception
@@ -436,6 +454,7 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
         Try
             If e.Key = Input.Key.Escape Then
                 tmrF12.Stop()
+                bF12Stopped = True
                 e.Handled = True
             End If
             Dim i As Integer
@@ -479,6 +498,7 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
             ElseIf e.Key = Input.Key.F12 Then
                 e.Handled = True
                 tmrF12.Interval = New TimeSpan(0, 0, 0, 0, 1500)
+                bF12Stopped = False
                 tmrF12.Start()
             End If
         Catch ex As Exception
@@ -651,10 +671,10 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
                 cbSamples_SelectionChanged(Nothing, Nothing)
                 If Not Regex.IsMatch(rtbText(rtbML), "\s*<math") Then
                     ' The timer is paused while the LaTeX result is awaited, so ticks cannot
-                    ' overlap.
+                    ' overlap. It starts again unless Escape was pressed meanwhile.
                     tmrF12.Stop()
                     Await WaitForML()
-                    tmrF12.Start()
+                    If Not bF12Stopped Then tmrF12.Start()
                 Else
                     Convert_ToString_Click(Nothing, Nothing)
                 End If

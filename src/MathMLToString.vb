@@ -1007,7 +1007,7 @@ Public Class MathMLToString
             sm1 = Regex.Replace(sm1, "<mo>(\()</mo>", "$1")
             sm1 = Regex.Replace(sm1, "<mo>(\))</mo>", "$1")
             sm1 = Regex.Replace(sm1, "&#x0*304;|&#0*772;", "̄")
-            sm1 = Regex.Replace(sm1, "&#x0*302;|&#0*770", "̂")
+            sm1 = Regex.Replace(sm1, "&#x0*302;|&#0*770;", "̂")
 
             Dim s1 = ""
             Dim s2 = ""

@@ -7,7 +7,7 @@
 ''' </summary>
 Public Class ConverterTests
 
-    Const Head As String = "<math xmlns='https://www.w3.org/1998/Math/MathML' mode='display'>" & vbCrLf
+    Const Head As String = "<math xmlns='http://www.w3.org/1998/Math/MathML' mode='display'>" & vbCrLf
 
     Private Shared Function ToML(s As String, Optional decimalSign As String = ".", Optional thousandsSign As String = ",",
                                  Optional preserveAll As Boolean = False) As String
@@ -59,7 +59,9 @@ Public Class ConverterTests
 
     <Theory>
     <InlineData("   ", "")>
-    <InlineData("2x+""area of circle""", "<mn>2</mn><mi>x</mi><mo>+</mo><mtext>area&nbsp;of&nbsp;circle</mtext>")>
+    <InlineData("2x+""area of circle""", "<mn>2</mn><mo>*</mo><mi>x</mi><mo>+</mo><mtext>area&nbsp;of&nbsp;circle</mtext>")>
+    <InlineData("""a<b""+x", "<mtext>a&lt;b</mtext><mo>+</mo><mi>x</mi>")>
+    <InlineData("a+""""+b", "<mi>a</mi><mo>+</mo><mtext></mtext><mo>+</mo><mi>b</mi>")>
     <InlineData("a+b" & vbCrLf & "c", "<mi>a</mi><mo>+</mo><mi>b</mi><mspace linebreak='newline' /><mi>c</mi>")>
     <InlineData("f'(x)", "<msup><mi>f</mi><mi>'</mi></msup><mrow><mi>x</mi></mrow>")>
     <InlineData("sin^(-1)(x)", "<msup><mo>sin</mo><mrow><mo>-</mo><mn>1</mn></mrow></msup><mrow><mi>x</mi></mrow>")>
@@ -67,6 +69,7 @@ Public Class ConverterTests
     <InlineData("‼∫_0^1▒x", "<msubsup><mo>∫</mo><mo>0</mo><mo>1</mo></msubsup><mi>x</mi>")>
     <InlineData("&#8230;+&mldr;", "<mtext>…</mtext><mo>+</mo><mo>…</mo>")>
     <InlineData("(a+b)*c", "<mrow><mi>a</mi><mo>+</mo><mi>b</mi></mrow><mo>*</mo><mi>c</mi>")>
+    <InlineData("(a+b)^2", "<msup><mrow><mrow><mo>(</mo><mi>a</mi><mo>+</mo><mi>b</mi><mo>)</mo></mrow></mrow><mn>2</mn></msup>")>
     Public Sub StringToMathML_Rules(s As String, body As String)
         Assert.Equal(If(body = "", "", Head & body & "</math>"), ToML(s))
     End Sub
@@ -78,8 +81,9 @@ Public Class ConverterTests
     End Sub
 
     <Fact>
-    Public Sub StringToMathML_SpanishSignsReadOneNumber()
+    Public Sub StringToMathML_SignsReadOneNumber()
         Assert.Equal(Head & "<mn>1.234,5</mn><mo>+</mo><mi>x</mi></math>", ToML("1.234,5+x", ",", "."))
+        Assert.Equal(Head & "<mn>1.5</mn><mo>+</mo><mi>x</mi></math>", ToML("1.5+x", ".", ""))
     End Sub
 
     <Fact>
