@@ -502,10 +502,10 @@ Public Class ConvertStringToMathML
                     ' • and ◘ are read as ☼ and ► while tokenizing; the group text itself
                     ' keeps them for the replacement at the end of the pass.
                     ml = rec.Matches(a2.Replace("•", "☼").Replace("◘", "►"))
-                    ' bSupInFrac records that the group is directly followed by ^, so it is
-                    ' the base of a power.
+                    ' bSupInFrac records that the group is directly followed by ^ and is not a
+                    ' subscript, so it is the base of a power.
                     bSupInFrac = (mc1.Index + mc1.Length) < s.Length AndAlso
-                        s(mc1.Index + mc1.Length) = "^"
+                        s(mc1.Index + mc1.Length) = "^" AndAlso (mc1.Index = 0 OrElse s(mc1.Index - 1) <> "_")
                 Else
                     ml = rec.Matches(s & " ")
                     a2 = s
@@ -537,12 +537,11 @@ Public Class ConvertStringToMathML
 
                 m = RemoveParentheses(m, lstInsideLPRP)
 
-                If bSupInFrac AndAlso a2.StartsWith("♂") AndAlso Not s.Substring(0, mc1.Index).EndsWith("_") AndAlso
-                    Regex.IsMatch(m, "<mo>[^\^]") Then
-                    ' A power base in parentheses, not a subscript, containing an operator
-                    ' other than ^ is wrapped in ♦ ♣ in the stored group text; these are turned
-                    ' into ⸨ and ⸩ further down, so they come out as <mo>( and <mo>). Other
-                    ' brackets and kept parentheses are still in m.
+                If bSupInFrac AndAlso a2.StartsWith("♂") AndAlso Regex.IsMatch(m, "<mo>[^\^]") Then
+                    ' A power base in parentheses containing an operator other than ^ is
+                    ' wrapped in ♦ ♣ in the stored group text; these are turned into ⸨ and ⸩
+                    ' further down, so they come out as <mo>( and <mo>). Other brackets and
+                    ' kept parentheses are still in m.
                     lstInsideLPRP(lstInsideLPRP.Count - 1) = "♦" &
                         m & "♣"
                 End If
