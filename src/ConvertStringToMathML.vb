@@ -1,7 +1,6 @@
 Imports System.Text.RegularExpressions
 Imports System.IO
 Imports System.Text
-Imports System.Threading
 ' 3 options are evaluated: 1)Parentheses or Braces  { {a, b, c }, 2 x }
 '                          2) Brackets []             [ 4 ]
 '                          3) Pipes    ||             | -x |
@@ -151,8 +150,6 @@ Public Class ConvertStringToMathML
                   "| "
             sNum = Replace(sNum, "| ", "")
 
-            Dim c = Thread.CurrentThread.CurrentCulture.Name
-
             'alfabeto y otras letras
             sVar = "(?<var>[a-zA-Zℙℂ¯\p{L}'″‴ ]+)"
 
@@ -167,7 +164,7 @@ Public Class ConvertStringToMathML
                 Using oSReader As New StreamReader(oFStream)
 
                     ' The first 278 lines are read and skipped before entries are classified.
-                    For i As Integer = 1 To 277 + 1
+                    For i As Integer = 1 To 278
                         oSReader.ReadLine()
                     Next
 
@@ -179,9 +176,6 @@ Public Class ConvertStringToMathML
                             ' digits gives a code. Hex forms such as #x22C5 fail to parse,
                             ' which leaves i at 0 and sends them to Case Else.
                             Integer.TryParse(Mid(tab(1), 2), i)
-                            If tab(1) = "#x22C5" Then
-                                i = i
-                            End If
                             Dim tipo As String = ""
                             ' Entries in these code ranges add their column-4 glyph to the
                             ' operator pattern (o) or the number pattern (n) below. The v
@@ -283,7 +277,7 @@ Public Class ConvertStringToMathML
             ' line-break marker is written out as a newline mspace at the end.
             s = s.Replace(vbCr, "")
 
-            s = System.Text.RegularExpressions.Regex.Replace(s, "\n", "↑")
+            s = Regex.Replace(s, "\n", "↑")
 
             ' A prime becomes a superscript: f' is read as f^'.
             s = s.Replace("'", "^'").Replace("″", "^″").Replace("‴", "^‴")
@@ -401,12 +395,7 @@ Public Class ConvertStringToMathML
         Dim lstText As New List(Of String)
 
 
-        'performance evaluation
-        Dim iParLevel As Integer = 0
         Try
-
-            iParLevel = System.Text.RegularExpressions.Regex.Matches(s, "[\(⸨]").Count -
-                System.Text.RegularExpressions.Regex.Matches(s, "[\)⸩]").Count
 
             ' Quoted text is taken out first so nothing inside quotes is read as operators or
             ' brackets; it comes back from lstText near the end.
@@ -515,8 +504,6 @@ Public Class ConvertStringToMathML
                 ml.CopyTo(mc0, 0)
 
                 Dim cs1 As New ParseStringToML()
-                m = ""
-
                 m = cs1.Evaluate(mc0, bMissingOp)
 
                 Dim z = Regex.Matches(a2, "([\)\]⸩}\|])").Count
@@ -620,8 +607,8 @@ Public Class ConvertStringToMathML
                 For cs As Integer = 0 To sLP.Length - 1
                     Dim i = sLP(cs)
                     Dim e = sRP(cs)
-                    Dim LP As String = Regex.Escape((i))
-                    Dim RP As String = Regex.Escape((e))
+                    Dim LP As String = Regex.Escape(i)
+                    Dim RP As String = Regex.Escape(e)
                     Dim ml As MatchCollection = Regex.Matches(s, reMsqrt.Replace("LP", LP).Replace("RP", RP))
                     For Each mc As Match In ml
                         s = s.Replace(mc.Value, "<msqrt>" & mc.Groups(1).Value & "</msqrt>")
@@ -665,8 +652,6 @@ Public Class ConvertStringToMathML
             s = Regex.Replace(s, "<mo>\s*<\/mo>", "")
             'remove ↓
             s = Regex.Replace(s, "↓", "")
-            Dim iParLevel2 = Regex.Matches(s, "[\(⸨]").Count -
-                Regex.Matches(s, "[\)⸩]").Count
         Catch ex As Exception
             Throw
         End Try
@@ -704,8 +689,6 @@ Public Class ConvertStringToMathML
         Dim sRegex As String = "(<mrow[^>]*>((?:(?!<\/?mrow\b[^>]*>).)*?)<\/mrow>)"
 
         Try
-
-            Dim math1 = Regex.Match(s1, "^(\()(.*)?(\))$")
 
             Dim ltag() As String = {"msub", "mrow", "msqrt", "mfenced", "msup", "mfrac"}
 
@@ -932,14 +915,12 @@ Public Class ConvertStringToMathML
                 s = s.Insert(mc.Index + mc.Length - 1, " ")
                 s = s.Remove(mc.Index, 1)
                 s = s.Insert(mc.Index, " ")
-            Else
-                eq = eq 'replace by nothing
             End If
         Loop
 
         ' ([x+5])
         Dim mcc As MatchCollection = Regex.Matches(s, "\((\[[^{}]+\])\)")
-        For Each mc As Object In mcc
+        For Each mc As Match In mcc
 
             s = s.Replace(mc.Value, mc.Groups(1).Value)
         Next
@@ -1481,9 +1462,9 @@ Public Class ConvertStringToMathML
 
                             If m.Value.IndexOf("^") > -1 Then
                                 Dim sa = m.Value.Split("^")
-                                sMathML = ("<msup><mn>" & sa(0) & "</mn><mn>" & sa(1) & "</mn></msup>")
+                                sMathML = "<msup><mn>" & sa(0) & "</mn><mn>" & sa(1) & "</mn></msup>"
                             Else
-                                sMathML &= ("<mn>" & m.Value & "</mn>")
+                                sMathML &= "<mn>" & m.Value & "</mn>"
                             End If
 
                         Else
@@ -1496,7 +1477,7 @@ Public Class ConvertStringToMathML
                         End If
 
                     Else
-                        sMathML = (m.Value)
+                        sMathML = m.Value
                     End If
 
                     If sMathML = "" Then sMathML = m.Value
