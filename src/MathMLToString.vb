@@ -70,10 +70,6 @@ Public Class MathMLToString
             sNum = "(?<num>&emsp;|∞|П|(([0-9]{1,3}" + _separadorMiles + "[0-9]{3}(?![0-9])|[0-9])+\" + _signoDecimal + "?[0-9]*|[0-9]*\" + _signoDecimal + "?[0-9]+)([eE][-+]?[0-9]+)?| )"
             sOp = "(?<op>º|'|″|‴|∈|,|-|−|\=|\<|\>|≠|≈|≤|≥|\+|ζ|\*|▒|(?<sum>∑|∫|∏)|Γ|\/|\^|_|nand|mod|and|nor|xor|not|or|%|!| )"
             sVar = "(?<var>[a-zA-Zℙℂ¯\p{L}'″‴ ]+)"
-            Dim s$ = System.Threading.Thread.CurrentThread.CurrentCulture.Name
-            Dim ci = New CultureInfo(s)
-            ci.NumberFormat.NumberDecimalSeparator = _signoDecimal
-            ci.NumberFormat.NumberGroupSeparator = _separadorMiles
             Dim s2$ = IO.Path.GetFullPath("entities-mathml.txt")
             ' Collect every numeric character reference. The key is normalized to lowercase hex
             ' without leading zeros, so "&#8721;" and "&#x02211;" both give "&#x2211;". The value
@@ -187,8 +183,8 @@ Public Class MathMLToString
             'remove empty operators
             s = Regex.Replace(s, "(?i)<mo>(\s*)</mo>", "<mtext> </mtext>")
 
-            Dim ex = New Regex("<mspace[^>]*>(?:(?!<\/mspace[^>]).)*?<\/mspace>", RegexOptions.IgnoreCase)
-            s = ex.Replace(s, "<mtext> </mtext>")
+            Dim reMspace = New Regex("<mspace[^>]*>(?:(?!<\/mspace[^>]).)*?<\/mspace>", RegexOptions.IgnoreCase)
+            s = reMspace.Replace(s, "<mtext> </mtext>")
             lstText.Clear()
             s = Regex.Replace(s, "^(\s*)|(\s*)$", "")
             ' Each mtext body moves into lstText and is replaced by a number, so its spaces and
@@ -311,12 +307,12 @@ Public Class MathMLToString
             c = Regex.Matches(s, "<mtext[^>]*>(\d+)<\/mtext>")
             For ic = c.Count - 1 To 0 Step -1
                 Dim m = c.Item(ic)
-                Dim mnD3Di As Integer
-                If Integer.TryParse(m.Groups(1).Value, mnD3Di) Then
+                Dim iText As Integer
+                If Integer.TryParse(m.Groups(1).Value, iText) Then
                     ' This undoes the getTextName offset to get the lstText index.
-                    mnD3Di -= 917504
+                    iText -= 917504
                     s = s.Remove(m.Index, m.Length)
-                    s = s.Insert(m.Index, Chr(34) + lstText(mnD3Di).Replace("&nbsp;", " ") + Chr(34))
+                    s = s.Insert(m.Index, Chr(34) + lstText(iText).Replace("&nbsp;", " ") + Chr(34))
                 End If
             Next
 
@@ -702,8 +698,8 @@ Public Class MathMLToString
         Try
             Do
                 hasChanged = False
-                Dim op = Regex.Matches(s, sMrowPattern)
-                For Each m As Object In op
+                Dim mc = Regex.Matches(s, sMrowPattern)
+                For Each m As Match In mc
                     If Regex.Matches(m.Groups(1).Value, "<").Count = 2 Then
                         s = s.Replace(m.Value, m.Groups(1).Value)
                         hasChanged = True
@@ -738,7 +734,7 @@ Public Class MathMLToString
             ' The matches are copied into an array because insertOperator grows it in place.
             ReDim mc(mc1.Count - 1)
             mc1.CopyTo(mc, 0)
-            Return (Evaluate(mc))
+            Return Evaluate(mc)
         End Function
 
         Public Function Evaluate(vm() As Match) As String
@@ -759,7 +755,6 @@ Public Class MathMLToString
                     Dim sTxt = toParse.Value
                     Dim sTxt2 = Regex.Replace(mc(i).Value, "\<\/?[^>]+>", "")
                     If Regex.IsMatch(sTxt, "\u0302-\u0304") Then
-                        Dim s = toParse.Value
                         i2 += 1
                         toParse = mc(i2)
                     End If
@@ -783,8 +778,8 @@ Public Class MathMLToString
                     Dim stnum2 As Boolean = toParse.Value.StartsWith("<mn>")
 
                     ' stfn1: first term is a number, fraction or variable, but not a function
-                    Dim stfn1 As Boolean = IIf(staF = False AndAlso dIsDeriv = False AndAlso (stnum OrElse mc(i).Groups("frac").Success OrElse sta) = True, True, False)
-                    Dim stfn2b As Boolean = IIf(stafn2 = False AndAlso (stnum2 OrElse toParse.Groups("frac").Success OrElse sta2) = True, True, False)
+                    Dim stfn1 As Boolean = staF = False AndAlso dIsDeriv = False AndAlso (stnum OrElse mc(i).Groups("frac").Success OrElse sta)
+                    Dim stfn2b As Boolean = stafn2 = False AndAlso (stnum2 OrElse toParse.Groups("frac").Success OrElse sta2)
                     Dim IsFenced = Regex.IsMatch(mc(i).Value.Replace("(-1)", ""), "([\)⸩]\s*(<\/m[inm]>)?)$") 'matches only mrow, mn, and mi tags outgoing of parentheses
                     Dim InParentheses = Regex.IsMatch(toParse.Value, "^((\s*<m[inm]>)?[\(⸨])")
 
@@ -1039,13 +1034,12 @@ Public Class MathMLToString
                 Dim sTxt = sm1.Substring(0, ctg(0).Index)
                 mcs.Insert(0, Regex.Match(sTxt, "(.*)"))
             End If
-            Dim sMathArray As New ParseML
+            Dim parser As New ParseML
             If what = fracExpSqrtType.Sqrt Then
-                s1 = sMathArray.Evaluate(mcs.ToArray)
-                Dim matchNumError = Regex.Match(sm1, "^(<mtext[^>]*>(\d+)<\/mtext>)")
+                s1 = parser.Evaluate(mcs.ToArray)
                 s3 = "sqrt" + AddLPRP(s1)
             ElseIf what = fracExpSqrtType.Row OrElse what = fracExpSqrtType.Fenced Then
-                s3 = sMathArray.Evaluate(mcs.ToArray)
+                s3 = parser.Evaluate(mcs.ToArray)
                 ' Content that is a single leading operator token stays bare; anything else is
                 ' grouped.
                 If sm1.StartsWith("<mo>") = False OrElse mcs.Count > 1 Then
@@ -1076,13 +1070,13 @@ Public Class MathMLToString
                 ' From here the content is split into base s1 and second part s2. A base starting
                 ' with a bracket is found by counting brackets. Otherwise it is the first element,
                 ' so "<mi>x</mi><mn>2</mn>" splits into "<mi>x</mi>" and "<mn>2</mn>".
-                Dim numErrorA = Regex.Match(sm1, "^((<[^>]+>)?(\(|\" + sKeepLP + ")(<[^>]+>)?)") 'Matches <mrow> \(
-                Dim iPos As Integer = IIf(numErrorA.Success, numErrorA.Index, -1)
-                Dim numErrorB As Match
-                If numErrorA.Success = False Then
-                    numErrorB = Regex.Match(sm1, "[)}\]\" + sKeepRP + "]<")
-                    If numErrorB.Success AndAlso what = fracExpSqrtType.Exponent AndAlso Regex.Matches(sm1, "<\/").Count < 2 Then
-                        s1 = sm1.Substring(0, numErrorB.Index + 1)
+                Dim mLeadingLP = Regex.Match(sm1, "^((<[^>]+>)?(\(|\" + sKeepLP + ")(<[^>]+>)?)") 'Matches <mrow> \(
+                Dim iPos As Integer = IIf(mLeadingLP.Success, mLeadingLP.Index, -1)
+                Dim mClosingRP As Match
+                If mLeadingLP.Success = False Then
+                    mClosingRP = Regex.Match(sm1, "[)}\]\" + sKeepRP + "]<")
+                    If mClosingRP.Success AndAlso what = fracExpSqrtType.Exponent AndAlso Regex.Matches(sm1, "<\/").Count < 2 Then
+                        s1 = sm1.Substring(0, mClosingRP.Index + 1)
                     Else
                         s1 = Regex.Match(sm1, "(?:[^>]+>){2}").Value
                     End If
@@ -1096,7 +1090,7 @@ Public Class MathMLToString
                     ' record all matching parentheses in fraction
                     Dim BracketsCount = 1
                     Dim BracketsMcount = 0
-                    iPos = numErrorA.Length - 1 ' where the numerator ends
+                    iPos = mLeadingLP.Length - 1 ' where the numerator ends
                     s1 = sm1.Substring(0, iPos + 1)
 
                     ' Scan to the bracket that closes the opening one; closing tags right after it
@@ -1113,7 +1107,7 @@ Public Class MathMLToString
                             Exit For
                         End If
                     Next
-                    If sm1(0) = "<" Then s1 &= sm1.Substring(s1.Length, numErrorA.Groups(2).Length + 1)
+                    If sm1(0) = "<" Then s1 &= sm1.Substring(s1.Length, mLeadingLP.Groups(2).Length + 1)
                     s2 = sm1.Substring(s1.Length)
                     Dim m As Match = Regex.Match(s2, "^([^<]*<\/\w+>)")
                     Do While m.Success
@@ -1295,15 +1289,15 @@ Public Class MathMLToString
                     ' in the script; change both together.
                     Dim m2a As Match = Regex.Match(sGroup, "((ζ|Γ|∑|∏|∫|log10|log2|log|lim|exp|arcsin|arccos|arctan|arcsec|arccsc|arsech|arcsch|arcoth|acosh|acoth|acsch|asech|asinh|atanh|arcosh|arsinh|artanh|floor|round|norm|conj|coth|csch|sech|acos|acot|acsc|asec|asin|atan|cosh|sign|sinh|sqrt|tanh|abs|cos|cot|csc|exp|log|sec|sin|sqr|tan|ln|re|im)([_\^]?(\(?[\-−\d]+)?\)?[•*]*)?)$")
                     Dim m2aExists As Boolean = False
-                    Dim m2aIsAtBeginngSbefore As Boolean = False
+                    Dim m2aStartsGroup As Boolean = False
                     If m2a.Success Then
                         m2aExists = True
-                        m2aIsAtBeginngSbefore = Regex.IsMatch(sGroup, "^(○*" + Regex.Escape(m2a.Value) + ")")
+                        m2aStartsGroup = Regex.IsMatch(sGroup, "^(○*" + Regex.Escape(m2a.Value) + ")")
                     End If
                     Dim opMatches As MatchCollection = Regex.Matches(sGroup, sOp)
-                    Dim SumOfParamens = ""
+                    Dim sGroupOps = ""
                     For ik% = 0 To opMatches.Count - 1
-                        SumOfParamens += opMatches(ik).Value
+                        sGroupOps += opMatches(ik).Value
                     Next
                     Dim bIsOp = opMatches.Count > 0
                     Dim bIsOpBeginsParam As Boolean = opMatches.Count = 1 AndAlso opMatches(0).Value = "_"
@@ -1319,7 +1313,7 @@ Public Class MathMLToString
                         bKeepLeft = False
                     ElseIf Regex.IsMatch(sGroup, "^(○*\" + sKeepLP + "(.*)?\" + sKeepRP + "•*)$") Then
                         bKeepLeft = False
-                    ElseIf m2aIsAtBeginngSbefore Then
+                    ElseIf m2aStartsGroup Then
                         bKeepLeft = False
                     ElseIf s2 = "⸨" AndAlso s3 = "⸩" AndAlso Regex.IsMatch(sGroup, "⸨|⸩") = False Then
                         bKeepLeft = False
@@ -1379,7 +1373,7 @@ Public Class MathMLToString
                                 End If
                                 If Regex.IsMatch(s2, "[\/]$") AndAlso Regex.IsMatch(s3, "[-−+±≅≆≇≈≉≊≌≍=•¶⸨⸩|;,\]\[{}\/]$") Then
                                     bKeepLeft = False
-                                ElseIf sGroup.StartsWith("(=") AndAlso Not Regex.IsMatch(SumOfParamens, "[^!_]") Then
+                                ElseIf sGroup.StartsWith("(=") AndAlso Not Regex.IsMatch(sGroupOps, "[^!_]") Then
                                     bKeepLeft = False
                                 ElseIf sBefore = "&nbsp;" Then
                                     bKeepLeft = False
@@ -1405,18 +1399,18 @@ Public Class MathMLToString
                                                                 bKeepLeft = False : GoTo cn
                                                             End If
                                                         End If
-                                                        If bIsOp AndAlso Not m2aExists AndAlso Not Regex.IsMatch(SumOfParamens, "^['″‴^]$") Then GoTo cn
+                                                        If bIsOp AndAlso Not m2aExists AndAlso Not Regex.IsMatch(sGroupOps, "^['″‴^]$") Then GoTo cn
                                                     End If
                                                     If s3 <> "_" AndAlso Not bBeforeHasFn Then
-                                                        If s2 <> ")" OrElse Regex.IsMatch(SumOfParamens, "[-−+±∓=≅≆≇≈≉≊≌≍]") = False OrElse Regex.IsMatch(sGroup, "^[,;\|:]") Then
+                                                        If s2 <> ")" OrElse Regex.IsMatch(sGroupOps, "[-−+±∓=≅≆≇≈≉≊≌≍]") = False OrElse Regex.IsMatch(sGroup, "^[,;\|:]") Then
                                                             If Not Regex.IsMatch(s2, "[-−]") OrElse bIsOpBeginsParam Then
-                                                                If Regex.IsMatch(SumOfParamens, "[^∂/]") = False OrElse Regex.IsMatch(sBefore, "(○*\w+)$") OrElse s3 = sKeepLP OrElse InStr(sGroup, "/") <> 0 Then
+                                                                If Regex.IsMatch(sGroupOps, "[^∂/]") = False OrElse Regex.IsMatch(sBefore, "(○*\w+)$") OrElse s3 = sKeepLP OrElse InStr(sGroup, "/") <> 0 Then
                                                                     GoTo cn
                                                                 Else
                                                                     bKeepLeft = False : GoTo cn
                                                                 End If
                                                             End If
-                                                            If SumOfParamens = "/" Then
+                                                            If sGroupOps = "/" Then
                                                                 Dim sParts = sGroup.Split("/")
                                                                 If sParts.Length = 2 AndAlso sParts(0).StartsWith("(") AndAlso sParts(0).EndsWith(")") AndAlso sParts(1).StartsWith("(") AndAlso sParts(1).EndsWith(")") Then
                                                                     bKeepLeft = False : GoTo cn
@@ -1424,7 +1418,7 @@ Public Class MathMLToString
                                                             End If
                                                         End If
                                                     End If
-                                                    If m2aIsAtBeginngSbefore Then bKeepLeft = False
+                                                    If m2aStartsGroup Then bKeepLeft = False
                                                 End If
                                             End If
                                         End If
