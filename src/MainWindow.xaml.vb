@@ -8,7 +8,6 @@ Imports System.Windows.Media
 
 Partial Public Class MainWindow
     Private t As String
-    Private output
     Private WithEvents tmr As New System.Windows.Threading.DispatcherTimer
     Private WithEvents tmrF12 As System.Windows.Threading.DispatcherTimer = New System.Windows.Threading.DispatcherTimer
     Dim last_ex As Integer = -1
@@ -80,7 +79,7 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
                         ' Without this, the parse would fail on entities XML does not declare. The
                         ' parse only validates, and its result is unused.
                         Dim sCheckXML = Regex.Replace(sc, "[&\|;]+", "")
-                        Dim xd As System.Xml.Linq.XDocument = System.Xml.Linq.XDocument.Parse(sCheckXML)
+                        System.Xml.Linq.XDocument.Parse(sCheckXML)
                     Catch ex As Exception
                         sc = "Code Is Not valid XML.<br />"
                         sc += ex.Message.Replace(vbCrLf, "<br />").Replace("lprp", "mo")
@@ -126,20 +125,17 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
                 ' tmr_Tick calls Convert_ToString_Click again once the MathML has come back and
                 ' is in rtbML.
                 bOk = False
-                Dim ssScript As String = ""
                 ' The page loaded from script.txt must provide an element with id MathInput, an
                 ' element with id output and a simulateClick() function.
                 Dim dir As String = Path.GetFullPath("script.txt")
                 Using fs As New FileStream(dir, FileMode.Open, FileAccess.Read)
                     Using sr As New StreamReader(fs)
-                        ssScript = sr.ReadToEnd
+                        s = sr.ReadToEnd
                     End Using
                 End Using
-                s = ssScript
                 WebView.NavigateToString(s)
                 tmrCount = 0
-                t = sc
-                t = System.Web.HttpUtility.JavaScriptStringEncode(t)
+                t = System.Web.HttpUtility.JavaScriptStringEncode(sc)
             Else
                 sc = "<h3>Code Not valid: MathML must start with &lt;math&gt; tag.</h3><br />"
                 ' Not the LaTeX page: webView_NavigationCompleted leaves it alone.
@@ -237,7 +233,6 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
                 i = vExamples.Length - 1
             End If
 
-            m1 = 0
             For ix = i - 1 To 0 Step -1
                 If Microsoft.VisualBasic.Left(vExamples(ix), 2) = "--" Then
                     m1 = ix + 1
@@ -491,7 +486,7 @@ New String() {"latinmodern-math.otf", "Latin Modern Math"},
                         cbSamples.SelectedIndex = ii
                     Else
                         ' last_mr holds the last sample number read before the search ended.
-                        MsgBox("Last Sample Number is #" + Last_Mr.ToString)
+                        MsgBox("Last Sample Number is #" + last_mr.ToString)
                     End If
                     last_ex = i
                 End If
