@@ -10,8 +10,8 @@ Public Class ConverterTests
     Const Head As String = "<math xmlns='http://www.w3.org/1998/Math/MathML' mode='display'>" & vbCrLf
 
     Private Shared Function ToML(s As String, Optional decimalSign As String = ".", Optional thousandsSign As String = ",",
-                                 Optional preserveAll As Boolean = False) As String
-        Return ConvertStringToMathML.ConvertToMathML(s, decimalSign, thousandsSign, True, preserveAll, "⸨", "⸩", False)
+                                 Optional preserveAll As Boolean = False, Optional missingOp As Boolean = True) As String
+        Return ConvertStringToMathML.ConvertToMathML(s, decimalSign, thousandsSign, missingOp, preserveAll, "⸨", "⸩", False)
     End Function
 
     Private Shared Function ToStr(ml As String, Optional missingOp As Boolean = True, Optional omitBR As Boolean = True,
@@ -47,7 +47,7 @@ Public Class ConverterTests
                 i += 1
             Loop
             If header.EndsWith("-") Then
-                Dim ml = ConvertStringToMathML.ConvertToMathML(body, ".", ",", Not header.Contains("no*"), False, "⸨", "⸩", False)
+                Dim ml = ToML(body, missingOp:=Not header.Contains("no*"))
                 Assert.StartsWith("<math", ml)
                 Assert.NotEqual("", ToStr(ml))
             ElseIf Not body.StartsWith("\") Then
